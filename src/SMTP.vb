@@ -26,6 +26,7 @@ Public Class Mailer
 
 
         Smtp = New SmtpServer
+        If _SendTimeout <> 0 Then Smtp.SMTPSendTimeout = _SendTimeout
         If Not Connect(serverName, port) Then
             Return False
         End If
@@ -137,10 +138,10 @@ Public Class Mailer
     End Property
     Public Property SendTimeout() As Integer
         Get
-            Return Smtp.SMTPSendTimeout
+            Return _SendTimeout
         End Get
         Set(ByVal Value As Integer)
-            Smtp.SMTPSendTimeout = Value
+            _SendTimeout = Value
         End Set
     End Property
 #End Region
@@ -195,6 +196,7 @@ Friend Class SmtpServer
             TheWriter = New System.IO.StreamWriter(TheStream)
             DataWriter = New System.IO.StreamWriter(TheStream)
             TheWriter.AutoFlush = True
+            TheWriter.NewLine = vbCrLf
             DataWriter.AutoFlush = True
             Return True
         Catch ex As Exception
