@@ -35,7 +35,7 @@ Public Class MailerTests
         Dim services As New ServiceProvider
         services.Add(Store)
         services.Add(New Users)
-        Dim server = New SmtpServer.SmtpServer(options, services).StartAsync(CancellationToken.None)
+        Dim running = New SmtpServer.SmtpServer(options, services).StartAsync(CancellationToken.None)
         Return serverPort
     End Function
 
