@@ -30,13 +30,15 @@ Public Class Mailer
         If Not Connect(serverName, port) Then
             Return False
         End If
-        If AUTH_Name.Length + AUTH_Password.Length <> 0 Then
+        If Len(AUTH_Name) + Len(AUTH_Password) <> 0 Then
             If Not AuthLogin(AUTH_Name, AUTH_Password) Then
+                Smtp.DisConnect()
                 Return False
             End If
         End If
 
         If Not SendMessage(from, _to, subject, message, format) Then
+            Smtp.DisConnect()
             Return False
         End If
         If Not Disconnect() Then
@@ -54,10 +56,11 @@ Public Class Mailer
                     Throw New Exception("Error trying to connect to server " & server)
                 End If
                 'Identify ourselves
-                SendCommand("helo " & server, "250")
+                SendCommand("helo " & System.Net.Dns.GetHostName(), "250")
                 Return True
             Catch ex As Exception
                 _err = ex
+                Smtp.DisConnect()
                 Return False
             End Try
         Else
@@ -97,21 +100,22 @@ Public Class Mailer
     ByVal format As MailFormat _
     ) As Boolean
         Try
-            SendCommand("MAIL FROM: " & StripNewLines(from), "250")
-            SendCommand("RCPT TO: " & StripNewLines(_to), "250")
+            SendCommand("MAIL FROM: " & AngleBrackets(StripNewLines(from)), "250")
+            SendCommand("RCPT TO: " & AngleBrackets(StripNewLines(_to)), "250")
             SendCommand("DATA", "354")
 
-            Smtp.SendData("From: " & StripNewLines(from) & vbCrLf)
-            Smtp.SendData("To: " & StripNewLines(_to) & vbCrLf)
-            Smtp.SendData("Subject: " & StripNewLines(subject) & vbCrLf)
+            SendData("From: " & StripNewLines(from) & vbCrLf)
+            SendData("To: " & StripNewLines(_to) & vbCrLf)
+            SendData("Subject: " & StripNewLines(subject) & vbCrLf)
             If format = MailFormat.Html Then
-                Smtp.SendData("Content-Type: text/html; charset=""ISO-8859-1"" " & vbCrLf)
+                SendData("Content-Type: text/html; charset=""utf-8"" " & vbCrLf)
             End If
-            Smtp.SendData(vbCrLf)
+            SendData(vbCrLf)
+            message = (vbLf & message).Replace(vbLf & ".", vbLf & "..").Substring(1)
             If format = MailFormat.Html Then
-                Smtp.SendData(HTMLEncode(message) & vbCrLf)
+                SendData(HTMLEncode(message) & vbCrLf)
             Else
-                Smtp.SendData(message & vbCrLf)
+                SendData(message & vbCrLf)
             End If
             SendCommand(".", "250")
             Return True
@@ -125,6 +129,11 @@ Public Class Mailer
             Throw Smtp.Err
         End If
         If Not Smtp.ResponseOK(OK_Response) Then
+            Throw Smtp.Err
+        End If
+    End Sub
+    Private Sub SendData(ByVal data As String)
+        If Not Smtp.SendData(data) Then
             Throw Smtp.Err
         End If
     End Sub
@@ -163,6 +172,12 @@ Public Class Mailer
         End If
         Return data.Replace(vbCr, "").Replace(vbLf, "")
     End Function
+    Private Function AngleBrackets(ByVal address As String) As String
+        If address Is Nothing OrElse address.StartsWith("<") Then
+            Return address
+        End If
+        Return "<" & address & ">"
+    End Function
 #End Region
 End Class
 
@@ -190,6 +205,7 @@ Friend Class SmtpServer
     Public Function Connect(ByVal ServerName As String, ByVal Port As Integer) As Boolean
         Try
             TheClient.SendTimeout = _SendTimeout
+            TheClient.ReceiveTimeout = _SendTimeout
             TheClient.Connect(ServerName, Port)
             TheStream = TheClient.GetStream()
             TheReader = New System.IO.StreamReader(TheStream)

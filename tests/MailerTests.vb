@@ -46,17 +46,18 @@ Public Class MailerTests
     <Fact>
     Public Sub SendsPlainTextAndKeepsHeadersWhole()
         Dim m As New Mailer
-        Assert.True(Send(m, "<ann@example.org>", "A" & vbCrLf & "Bcc: x", "line one" & vbCrLf & "line two", Mailer.MailFormat.Text), m.Err?.Message)
+        Dim body = "line one" & vbCrLf & "." & vbCrLf & ".line two"
+        Assert.True(Send(m, "ann@example.org", "A" & vbCrLf & "Bcc: x", body, Mailer.MailFormat.Text), m.Err?.Message)
         Dim mail = Store.Messages.Last
-        Assert.Contains("From: <ann@example.org>" & vbCrLf & "To: <bob@example.org>" & vbCrLf & "Subject: ABcc: x" & vbCrLf, mail)
-        Assert.Contains("line one" & vbCrLf & "line two", mail)
+        Assert.Contains("From: ann@example.org" & vbCrLf & "To: <bob@example.org>" & vbCrLf & "Subject: ABcc: x" & vbCrLf, mail)
+        Assert.EndsWith(vbCrLf & vbCrLf & body, mail)
     End Sub
 
     <Fact>
     Public Sub SendsHtmlWithAccentsAsEntities()
         Dim m As New Mailer
         Assert.True(Send(m, "<ann@example.org>", "Hi", "<b>canción ñ</b>", Mailer.MailFormat.Html), m.Err?.Message)
-        Assert.Contains("Content-Type: text/html", Store.Messages.Last)
+        Assert.Contains("Content-Type: text/html; charset=""utf-8""", Store.Messages.Last)
         Assert.Contains("<b>canci&oacute;n &ntilde;</b>", Store.Messages.Last)
     End Sub
 
@@ -76,7 +77,7 @@ Public Class MailerTests
         Dim m As New Mailer
         Assert.False(m.SendMail("<ann@example.org>", "<bob@example.org>", "s", "b", Mailer.MailFormat.Text, "", "", "127.0.0.1", FreePort()))
         Assert.Contains("refused", m.Err.Message)
-        Assert.False(Send(m, "ann@example.org", "s", "b", Mailer.MailFormat.Text))
+        Assert.False(Send(m, "<ann@example.org", "s", "b", Mailer.MailFormat.Text))
         Assert.StartsWith("Invalid:" & vbLf & "5", m.Err.Message)
     End Sub
 
