@@ -240,9 +240,10 @@ Friend Class SmtpServer
             While Response Is Nothing
                 Thread.Sleep(25 * x)
                 Response = TheReader.ReadLine()
-                If Math.Min(Interlocked.Increment(x), x - 1) = 4 Then
+                If x = 4 Then
                     Throw New Exception("Timeout reached waiting server response.")
                 End If
+                x += 1
             End While
 
             If Not Response.StartsWith(resp) Then
