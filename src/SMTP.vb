@@ -216,10 +216,10 @@ Friend Class SmtpServer
             DataWriter.AutoFlush = True
             Return True
         Catch ex As Exception
-            If ex.Message.ToString = "No such host is known" Then
+            If ex.Message = "No such host is known" Then
                 _err = New Exception("Could not find SMTP Server, please check this setting and try again", ex)
             Else
-                _err = New Exception(ex.Message.ToString)
+                _err = New Exception(ex.Message)
             End If
             Return False
         End Try
