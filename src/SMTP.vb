@@ -124,8 +124,8 @@ Public Class Mailer
             Return False
         End Try
     End Function
-    Private Sub SendCommand(ByVal commmand As String, ByVal OK_Response As String)
-        If Not Smtp.SendCommand(commmand) Then
+    Private Sub SendCommand(ByVal command As String, ByVal OK_Response As String)
+        If Not Smtp.SendCommand(command) Then
             Throw Smtp.Err
         End If
         If Not Smtp.ResponseOK(OK_Response) Then
